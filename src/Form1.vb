@@ -2409,6 +2409,38 @@ Public Class Form1
         End Using
     End Sub
 
+    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
+        Using fbd As New FolderBrowserDialog()
+
+            fbd.Description = "اختر مجلد تثبيت MySQL"
+
+            If Directory.Exists(txt_mysql_setup_path.Text) Then
+                fbd.SelectedPath = txt_mysql_setup_path.Text
+            End If
+
+            If fbd.ShowDialog() = DialogResult.OK Then
+                txt_mysql_setup_path.Text = fbd.SelectedPath
+            End If
+
+        End Using
+    End Sub
+
+    Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
+        Using fbd As New FolderBrowserDialog()
+
+            fbd.Description = "اختر مجلد بيانات MySQL"
+
+            If Directory.Exists(txt_mysql_data_path.Text) Then
+                fbd.SelectedPath = txt_mysql_data_path.Text
+            End If
+
+            If fbd.ShowDialog() = DialogResult.OK Then
+                txt_mysql_data_path.Text = fbd.SelectedPath
+            End If
+
+        End Using
+    End Sub
+
     Private Sub btnInstall_Click(sender As Object, e As EventArgs) Handles btnInstall.Click
 
         Dim failedFiles As New List(Of String)
