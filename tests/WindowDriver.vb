@@ -38,6 +38,12 @@ Public NotInheritable Class WindowDriver
         CType(Field(name), Button).PerformClick()
     End Sub
 
+    ''' <summary>Calls watcher with the log's text each time a line is added to it.</summary>
+    Public Sub WatchLog(watcher As Action(Of String))
+        Dim logBox = Field("rtbLog")
+        AddHandler logBox.TextChanged, Sub() watcher(logBox.Text)
+    End Sub
+
     Public ReadOnly Property Log As String
         Get
             Return Field("rtbLog").Text
@@ -76,7 +82,8 @@ Public NotInheritable Class WindowDriver
         dialogTimer.Stop()
         Window.Dispose()
         Environment.CurrentDirectory = previousFolder
-        Directory.Delete(WorkFolder, True)
+        ' rm, as Mono's Directory.Delete maps the backslashes of the "C:\..." names left in it.
+        Process.Start("rm", "-rf """ & WorkFolder & """").WaitForExit()
     End Sub
 
 End Class
