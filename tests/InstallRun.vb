@@ -47,15 +47,28 @@ Public NotInheritable Class InstallRun
 
     ''' <summary>Creates the key, with the value when one is given, unless it is there; it is removed at the end.</summary>
     Public Sub Record(root As RegistryKey, key As String, Optional name As String = Nothing, Optional value As String = Nothing)
-        If root.OpenSubKey(key) Is Nothing Then records.Add(Tuple.Create(root, key))
+        If root.OpenSubKey(key) Is Nothing Then RemoveAtEnd(root, key)
         Using created = root.CreateSubKey(key)
             If name IsNot Nothing Then created.SetValue(name, value)
         End Using
     End Sub
 
-    Public Sub RecordReportViewerAndMySqlInstalled()
+    ''' <summary>The key is removed at the end, when something other than Record creates it.</summary>
+    Public Sub RemoveAtEnd(root As RegistryKey, key As String)
+        records.Add(Tuple.Create(root, key))
+    End Sub
+
+    Public Sub RecordReportViewerInstalled()
         Record(Registry.LocalMachine, "SOFTWARE\Classes\Installer\Products\TestReportViewer", "ProductName", "Microsoft ReportViewer 2010 Redistributable")
+    End Sub
+
+    Public Sub RecordMySqlInstalled()
         Record(Registry.LocalMachine, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\TestMySql", "DisplayName", "MySQL Server 5.7")
+    End Sub
+
+    Public Sub RecordReportViewerAndMySqlInstalled()
+        RecordReportViewerInstalled()
+        RecordMySqlInstalled()
     End Sub
 
     Public Sub Install()
