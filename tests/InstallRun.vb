@@ -3,8 +3,8 @@ Imports System.Net.Sockets
 
 ''' <summary>
 ''' An install from the window, with what it needs on this machine: the update server stand-in
-''' serving a copy of the sample site (Site), the registry keys and fonts folder that every Windows
-''' has, and the folder that Mono maps C:\fatoora-zatca-for-dotnet-php to (its Directory.CreateDirectory
+''' serving a copy of the sample site (Site), icacls.exe's stand-in on PATH, the registry keys and fonts
+''' folder that every Windows has, and the folder that Mono maps C:\fatoora-zatca-for-dotnet-php to (its Directory.CreateDirectory
 ''' leaves a relative "C:\..." path unmapped while File.Copy maps it). Registry records made through
 ''' Record are removed, and the server stopped, when it is disposed.
 ''' </summary>
@@ -13,6 +13,11 @@ Public NotInheritable Class InstallRun
 
     Public Shared ReadOnly Repository As String = FindRepository(AppDomain.CurrentDomain.BaseDirectory)
     Public Shared ReadOnly FontsFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.Fonts)
+
+    ' icacls.exe's stand-in, found on PATH as on Windows.
+    Shared Sub New()
+        Environment.SetEnvironmentVariable("PATH", Path.Combine(Repository, "stubs", "windows", "bin") & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
+    End Sub
 
     Public ReadOnly Driver As New WindowDriver()
     Public ReadOnly Site As String = Path.Combine(Driver.WorkFolder, "site")
