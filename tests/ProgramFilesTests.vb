@@ -85,6 +85,7 @@ Public Class ProgramFilesTests
             Dim dialog = Assert.Single(run.Driver.Dialogs)
             Assert.StartsWith(Warned, dialog)
             Assert.Contains("عدد الملفات التي حدث خطأ أثناء تحميلها: 1", dialog)
+            Assert.True(run.Driver.Field("btnInstall").Enabled)
         End Using
     End Sub
 
