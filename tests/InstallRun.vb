@@ -39,11 +39,16 @@ Public NotInheritable Class InstallRun
         server = Process.Start(New ProcessStartInfo(Path.Combine(Repository, "stubs", "update-server", "bin", "update-server.exe"),
             """" & Site & """ """ & AppDomain.CurrentDomain.SetupInformation.ConfigurationFile & """") With {.UseShellExecute = False})
         Dim baseUrl As New Uri(ConfigurationManager.AppSettings("BaseUrl"))
+        WaitForPort(baseUrl.Host, baseUrl.Port)
+    End Sub
+
+    ''' <summary>Waits, up to 10 s, until a server takes connections on the port.</summary>
+    Public Shared Sub WaitForPort(host As String, port As Integer)
         For attempt = 1 To 100
             Try
-                Using New TcpClient(baseUrl.Host, baseUrl.Port)
+                Using New TcpClient(host, port)
                 End Using
-                Exit For
+                Return
             Catch ex As SocketException
                 Threading.Thread.Sleep(100)
             End Try

@@ -93,15 +93,7 @@ Public Class MySqlTests
                 "--defaults-file=""" & Path.Combine(DataPath(run), "my.ini") & """ --user=root --lc-messages-dir=/usr/share/mysql" &
                 " --version=5.7.44 --socket=""" & Path.Combine(DataPath(run), "mysql.sock") & """") With {.UseShellExecute = False})
             Try
-                For attempt = 1 To 100
-                    Try
-                        Using New TcpClient("127.0.0.1", port)
-                        End Using
-                        Exit For
-                    Catch ex As SocketException
-                        Threading.Thread.Sleep(100)
-                    End Try
-                Next
+                InstallRun.WaitForPort("127.0.0.1", port)
                 run.CallStep("ConfigureRootUser", port, rootPassword)
                 Assert.True(CBool(run.CallStep("TestMySqlRoot", port, rootPassword)))
                 run.CallStep("CreateOrUpdateAdditionalUser", port, rootPassword, user, "first password")
