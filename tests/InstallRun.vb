@@ -4,8 +4,9 @@ Imports System.Net.Sockets
 ''' <summary>
 ''' An install from the window, with what it needs on this machine: the update server stand-in
 ''' serving a copy of the sample site (Site), icacls.exe's stand-in on PATH, the registry keys and fonts
-''' folder that every Windows has, and the folder that Mono maps C:\fatoora-zatca-for-dotnet-php to (its Directory.CreateDirectory
-''' leaves a relative "C:\..." path unmapped while File.Copy maps it). Registry records made through
+''' folder that every Windows has, the folder that Mono maps C:\fatoora-zatca-for-dotnet-php to, and a link named
+''' "C:\fatoora-zatca-for-dotnet-php" pointing at it (File.Copy maps a relative "C:\..." path while Directory.CreateDirectory
+''' makes its sub-folders under that literal name). Registry records made through
 ''' Record are removed, and the server stopped, when it is disposed.
 ''' </summary>
 Public NotInheritable Class InstallRun
@@ -29,6 +30,7 @@ Public NotInheritable Class InstallRun
     Public Sub New()
         CopyFolder(Path.Combine(Repository, "stubs", "update-server", "bin", "site"), Site)
         Directory.CreateDirectory(Path.Combine(Driver.WorkFolder, "C:", "fatoora-zatca-for-dotnet-php"))
+        Process.Start("ln", "-s C:/fatoora-zatca-for-dotnet-php ""C:\fatoora-zatca-for-dotnet-php""").WaitForExit()
         Directory.CreateDirectory(FontsFolder)
         For Each key In {"SOFTWARE\Microsoft\Windows NT\CurrentVersion\Fonts", "SYSTEM\CurrentControlSet\Control\Nls\CodePage",
                          "SYSTEM\CurrentControlSet\Control\Nls\Language", "SYSTEM\CurrentControlSet\Control\Nls\Locale"}

@@ -36,7 +36,7 @@ Public Class ProgramFilesTests
             run.Install()
 
             Dim served = Directory.GetFiles(Path.Combine(run.Site, "files"), "*", SearchOption.AllDirectories)
-            Assert.Equal(5, served.Length)
+            Assert.Equal(6, served.Length)
             For Each file In served
                 Dim installed = run.AppFiles & file.Substring(Path.Combine(run.Site, "files").Length)
                 Assert.Equal(IO.File.ReadAllBytes(file), IO.File.ReadAllBytes(installed))
@@ -95,8 +95,10 @@ Public Class ProgramFilesTests
             run.RecordReportViewerAndMySqlInstalled()
             run.Install()
 
-            Assert.Equal(IO.File.ReadAllBytes(Served(run, "fatoora-zatca-for-dotnet-php/index.php")),
-                         IO.File.ReadAllBytes(Path.Combine(run.Driver.WorkFolder, "C:", "fatoora-zatca-for-dotnet-php", "index.php")))
+            For Each file In {"index.php", "src/Invoice.php"}
+                Assert.Equal(IO.File.ReadAllBytes(Served(run, "fatoora-zatca-for-dotnet-php/" & file)),
+                             IO.File.ReadAllBytes(Path.Combine(run.Driver.WorkFolder, "C:", "fatoora-zatca-for-dotnet-php", file)))
+            Next
             Assert.Equal(IO.File.ReadAllText(Path.Combine(run.Site, "version.txt")).Trim(), IO.File.ReadAllText(Path.Combine(run.InstallPath, "version.txt")))
         End Using
     End Sub

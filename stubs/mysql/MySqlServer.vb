@@ -1,7 +1,7 @@
 ' Stand-in for bin\mysqld.exe of MySQL 5.7.44's Windows zip, backed by Debian's MariaDB
 ' (mariadb-server). It does the two things the setup manager asks of it:
 '   --initialize-insecure --basedir=B --datadir=D   initializes D as MySQL 5.7 does: root@localhost
-'                                                   with an empty password and no other account.
+'                                                   with an empty password, and the system accounts.
 '   --install NAME --defaults-file=F                 registers the service NAME as Windows does, under
 '                                                   HKLM\SYSTEM\CurrentControlSet\Services\NAME.
 Imports Microsoft.Win32
@@ -27,9 +27,10 @@ Module MySqlServer
     End Function
 
     Private Function Initialize(dataPath As String) As Integer
-        ' mariadb-install-db also makes root@127.0.0.1, root@::1, root@<host> and anonymous users.
+        ' mariadb-install-db also makes root@127.0.0.1, root@::1, root@<host> and anonymous users;
+        ' mariadb.sys@localhost, which owns the mysql.user view, stays.
         Dim onlyRoot = Path.GetTempFileName()
-        File.WriteAllText(onlyRoot, "DELETE FROM mysql.global_priv WHERE NOT (User = 'root' AND Host = 'localhost');" & vbLf)
+        File.WriteAllText(onlyRoot, "DELETE FROM mysql.global_priv WHERE User = '' OR (User = 'root' AND Host <> 'localhost');" & vbLf)
         Try
             ' Run in the data folder: mariadb-install-db breaks on a --datadir with spaces in it.
             Dim info As New ProcessStartInfo("mariadb-install-db",
