@@ -2410,32 +2410,24 @@ Public Class Form1
     End Sub
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        Using fbd As New FolderBrowserDialog()
-
-            fbd.Description = "اختر مجلد تثبيت MySQL"
-
-            If Directory.Exists(txt_mysql_setup_path.Text) Then
-                fbd.SelectedPath = txt_mysql_setup_path.Text
-            End If
-
-            If fbd.ShowDialog() = DialogResult.OK Then
-                txt_mysql_setup_path.Text = fbd.SelectedPath
-            End If
-
-        End Using
+        BrowseForFolder(txt_mysql_setup_path, "اختر مجلد تثبيت MySQL")
     End Sub
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
+        BrowseForFolder(txt_mysql_data_path, "اختر مجلد بيانات MySQL")
+    End Sub
+
+    Private Sub BrowseForFolder(target As TextBox, description As String)
         Using fbd As New FolderBrowserDialog()
 
-            fbd.Description = "اختر مجلد بيانات MySQL"
+            fbd.Description = description
 
-            If Directory.Exists(txt_mysql_data_path.Text) Then
-                fbd.SelectedPath = txt_mysql_data_path.Text
+            If Directory.Exists(target.Text) Then
+                fbd.SelectedPath = target.Text
             End If
 
             If fbd.ShowDialog() = DialogResult.OK Then
-                txt_mysql_data_path.Text = fbd.SelectedPath
+                target.Text = fbd.SelectedPath
             End If
 
         End Using
