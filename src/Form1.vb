@@ -1025,7 +1025,6 @@ Public Class Form1
                     """" & dataPath & """ " &
                     "/grant SYSTEM:(OI)(CI)F " &
                     "/grant Administrators:(OI)(CI)F " &
-                    "/grant Users:(OI)(CI)M " &
                     "/T /C"
 
                 proc.StartInfo.UseShellExecute = False
@@ -1373,7 +1372,7 @@ Public Class Form1
             AddLog(
             "جاري إنشاء المستخدم: " &
             userName &
-            "@%"
+            "@localhost"
         )
 
             Dim builder As New MySqlConnectionStringBuilder()
@@ -1392,7 +1391,7 @@ Public Class Form1
                 Dim sql As String =
                 "CREATE USER IF NOT EXISTS '" &
                 userName &
-                "'@'%' IDENTIFIED BY '" &
+                "'@'localhost' IDENTIFIED BY '" &
                 MySqlHelper.EscapeString(userPassword) &
                 "';"
 
@@ -1408,7 +1407,7 @@ Public Class Form1
                 sql =
                 "ALTER USER '" &
                 userName &
-                "'@'%' IDENTIFIED BY '" &
+                "'@'localhost' IDENTIFIED BY '" &
                 MySqlHelper.EscapeString(userPassword) &
                 "';"
 
@@ -1426,7 +1425,7 @@ Public Class Form1
             AddLog(
             "تم إنشاء/تحديث المستخدم بنجاح: " &
             userName &
-            "@%"
+            "@localhost"
         )
 
         Catch ex As Exception
@@ -1476,7 +1475,7 @@ Public Class Form1
                 Dim sqlGrant As String =
                 "GRANT ALL PRIVILEGES ON *.* TO '" &
                 userName &
-                "'@'%' WITH GRANT OPTION;"
+                "'@'localhost' WITH GRANT OPTION;"
 
                 Using cmdGrant As New MySqlCommand(
                 sqlGrant,

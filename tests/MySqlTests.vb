@@ -101,7 +101,7 @@ Public Class MySqlTests
                 run.CallStep("GrantAdditionalUserPrivileges", port, rootPassword, user)
                 Assert.True(CBool(run.CallStep("TestAdditionalMySqlUser", port, user, password)))
                 Assert.False(CBool(run.CallStep("TestAdditionalMySqlUser", port, user, "first password")))
-                Assert.Contains("CURRENT_USER(): " & user & "@%", run.Driver.Log)
+                Assert.Contains("CURRENT_USER(): " & user & "@localhost", run.Driver.Log)
                 Assert.Contains("VERSION(): 5.7.44", run.Driver.Log)
             Finally
                 server.Kill()
