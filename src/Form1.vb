@@ -2393,19 +2393,7 @@ Public Class Form1
     End Sub
 
     Private Sub btnBrowse_Click(sender As Object, e As EventArgs) Handles btnBrowse.Click
-        Using fbd As New FolderBrowserDialog()
-
-            fbd.Description = "اختر مجلد تثبيت البرنامج"
-
-            If Directory.Exists(txtInstallPath.Text) Then
-                fbd.SelectedPath = txtInstallPath.Text
-            End If
-
-            If fbd.ShowDialog() = DialogResult.OK Then
-                txtInstallPath.Text = fbd.SelectedPath
-            End If
-
-        End Using
+        BrowseForFolder(txtInstallPath, "اختر مجلد تثبيت البرنامج")
     End Sub
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
