@@ -1581,21 +1581,21 @@ Public Class Form1
 
         Try
 
-            Using uninstallKey = Registry.LocalMachine.OpenSubKey(
+            Using productsKey = Registry.LocalMachine.OpenSubKey(
             "SOFTWARE\Classes\Installer\Products"
         )
 
-                If uninstallKey IsNot Nothing Then
+                If productsKey IsNot Nothing Then
 
-                    For Each subKeyName In uninstallKey.GetSubKeyNames()
+                    For Each subKeyName In productsKey.GetSubKeyNames()
 
-                        Using subKey = uninstallKey.OpenSubKey(subKeyName)
+                        Using subKey = productsKey.OpenSubKey(subKeyName)
 
                             If subKey Is Nothing Then
                                 Continue For
                             End If
 
-                            Dim displayName As String =
+                            Dim productName As String =
                         Convert.ToString(
                             subKey.GetValue(
                                 "ProductName",
@@ -1603,7 +1603,7 @@ Public Class Form1
                             )
                         )
 
-                            If displayName.IndexOf(
+                            If productName.IndexOf(
                             "ReportViewer 2010",
                             StringComparison.OrdinalIgnoreCase
                         ) >= 0 Then
@@ -1620,13 +1620,13 @@ Public Class Form1
 
             End Using
 
-            Dim productCodes As String() =
+            Dim productKeyPaths As String() =
         {
             "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\{C19B3EB6-B54C-3204-A4DF-88432E0C79F7}",
             "SOFTWARE\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall\{C19B3EB6-B54C-3204-A4DF-88432E0C79F7}"
         }
 
-            For Each productKeyPath In productCodes
+            For Each productKeyPath In productKeyPaths
 
                 Using productKey = Registry.LocalMachine.OpenSubKey(
                 productKeyPath
